@@ -965,7 +965,7 @@ Public Class dllFTComm
 
                         'big FNU toggle
                         If cs.EnableBigFNU Then
-                            ft.SetValue("FNUs", -999, RegistryValueKind.String)
+                            ft.SetValue("FNUs", "-999", RegistryValueKind.String)
                             Dim thr_onfnus As New Threading.Thread(AddressOf onfnus)
                             thr_onfnus.Start()
                         Else
