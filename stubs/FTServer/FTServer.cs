@@ -153,7 +153,7 @@ namespace FTServer
             var arg = parts.Length > 2 ? parts[2] : "";
             var db = Path.Combine(content, "db");
             var program = Path.Combine(content, "program");
-            var programFiles = Directory.Exists(program) ? Directory.GetFiles(program, "*", SearchOption.AllDirectories).Select(f => f.Substring(program.Length + 1)).OrderBy(f => f, StringComparer.Ordinal).ToList() : new List<string>();
+            List<string> ProgramFiles() => Directory.GetFiles(program, "*", SearchOption.AllDirectories).Select(f => f.Substring(program.Length + 1)).OrderBy(f => f, StringComparer.Ordinal).ToList();
             if (!records.ContainsKey(acct)) records[acct] = new List<Record>();
             var recs = records[acct];
             switch (parts[1])
@@ -196,15 +196,17 @@ namespace FTServer
                     return new ZipPackage { data = Zip(Header("fileguid"), Xml(pack)) };
                 case "GetOtherMD5":
                     var others = new OLICPackage();
+                    var programFiles = ProgramFiles();
                     for (int i = 0; i < programFiles.Count; i++)
                         others.lstOLICChunk.Add(new OLICChunk { intRecord = i, strFileName = programFiles[i], MD5 = Md5(File.ReadAllBytes(Path.Combine(program, programFiles[i]))) });
                     return others;
                 case "getOutOFSyncOthers":
                     var outOfSync = new OLICPackage();
+                    var wanted = ProgramFiles();
                     foreach (var f in Body<List<SyncFile>>(body))
                     {
                         int i = int.Parse(f.FilePath);
-                        outOfSync.lstOLICChunk.Add(new OLICChunk { intRecord = i, strFileName = programFiles[i], data = File.ReadAllBytes(Path.Combine(program, programFiles[i])) });
+                        outOfSync.lstOLICChunk.Add(new OLICChunk { intRecord = i, strFileName = wanted[i], data = File.ReadAllBytes(Path.Combine(program, wanted[i])) });
                     }
                     return new ZipPackage { data = Zip(Header("fileguid"), Xml(outOfSync)) };
                 case "getinstall":
