@@ -134,8 +134,9 @@ namespace FTServer
         {
             var parts = path.Split(new[] { '/' }, 3);
             string Header(string name) => h.TryGetValue(name, out var v) ? v : "";
-            string[] account = File.ReadAllLines(Path.Combine(content, "accounts.txt")).Select(l => l.Split(new[] { ' ' }, StringSplitOptions.RemoveEmptyEntries))
-                .FirstOrDefault(a => a.Length > 2 && a[0] == Header("account"));
+            string[] Account(string name) => File.ReadAllLines(Path.Combine(content, "accounts.txt")).Select(l => l.Split(new[] { ' ' }, StringSplitOptions.RemoveEmptyEntries))
+                .FirstOrDefault(a => a.Length > 2 && a[0] == name);
+            var account = Account(Header("account"));
             if (parts[0] == "service1") return Store(parts[1], body);
             switch (parts[1])
             {
@@ -148,7 +149,7 @@ namespace FTServer
                 case "nonclickonceMD5": return Md5(ZipFolder(Path.Combine(content, "nonclickonce")));
             }
             if (!tokens.TryGetValue(Header("token"), out var acct)) return null;
-            account = File.ReadAllLines(Path.Combine(content, "accounts.txt")).Select(l => l.Split(new[] { ' ' }, StringSplitOptions.RemoveEmptyEntries)).First(a => a[0] == acct);
+            account = Account(acct);
             if (parts[0] == "server") return ZipFolder(Path.Combine(content, "nonclickonce"));
             var arg = parts.Length > 2 ? parts[2] : "";
             var db = Path.Combine(content, "db");
