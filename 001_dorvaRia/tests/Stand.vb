@@ -5,7 +5,7 @@ Imports System.Net
 'starts the stand-in server once, on content written here, and hands out clients that reach it through the proxy setting
 Public Module Stand
     Public ReadOnly Content As String = Folder()
-    Private ReadOnly server As FTServer.Server = StartServer()
+    Private ReadOnly server As FTServer.Server = StartServer() 'started with the module, before its first use
 
     Public Function Folder() As String
         Dim f As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid.ToString)
@@ -41,7 +41,7 @@ Public Module Stand
     'a client with an install folder of its own, logged in unless said otherwise
     Public Function Client(Optional ByVal login As Boolean = True) As dllFTComm
         Dim app As New dllFTComm With {.rootlocation = Folder()}
-        If login AndAlso server IsNot Nothing Then app.LoginConsole("1001", "secret")
+        If login Then app.LoginConsole("1001", "secret")
         Return app
     End Function
 End Module
