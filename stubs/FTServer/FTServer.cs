@@ -150,6 +150,7 @@ namespace FTServer
             }
             if (!tokens.TryGetValue(Header("token"), out var acct)) return null;
             account = Account(acct);
+            bool Subscribed(string file) => account.Skip(3).Contains(file, StringComparer.OrdinalIgnoreCase);
             if (parts[0] == "server") return ZipFolder(Path.Combine(content, "nonclickonce"));
             var arg = parts.Length > 2 ? parts[2] : "";
             var db = Path.Combine(content, "db");
@@ -163,7 +164,7 @@ namespace FTServer
                     var cs = new CustSubscriptions { EnableBigFNU = account[2] == "1" };
                     var files = Directory.GetFiles(db, "*.DAT").Select(Path.GetFileName).OrderBy(f => f, StringComparer.OrdinalIgnoreCase).ToList();
                     for (int i = 0; i < files.Count; i++)
-                        cs.lstSubscriptions.Add(new DataBase { intDB = i + 1, strFileName = files[i], isActive = account.Skip(3).Contains(files[i], StringComparer.OrdinalIgnoreCase), intLastDate = LastDate(Path.Combine(db, files[i])) });
+                        cs.lstSubscriptions.Add(new DataBase { intDB = i + 1, strFileName = files[i], isActive = Subscribed(files[i]), intLastDate = LastDate(Path.Combine(db, files[i])) });
                     return cs;
                 case "GetUpdateFileList":
                     var sent = Body<CustSubscriptions>(body);
@@ -182,7 +183,7 @@ namespace FTServer
                 case "GetUpdatePackage":
                     var req = Body<UpdateRequest>(body);
                     var dat = Path.GetFileName(Path.ChangeExtension(req.strFileName, ".DAT"));
-                    if (!account.Skip(3).Contains(dat, StringComparer.OrdinalIgnoreCase)) return null;
+                    if (!Subscribed(dat)) return null;
                     return new UpdatePackage { strFileName = req.strFileName, data = Zip(dat, File.ReadAllBytes(Path.Combine(db, dat))) };
                 case "GetChunksMD5xml": case "GetChunksMD5xmlslow":
                     var a = arg.Split(',');
