@@ -58,6 +58,7 @@ public class ProgramTests
             psi.EnvironmentVariables["PATH"] = stubs + ":" + Environment.GetEnvironmentVariable("PATH");
             psi.EnvironmentVariables["http_proxy"] = "http://127.0.0.1:" + Server.Port;
             psi.EnvironmentVariables["HOME"] = Home;
+            psi.EnvironmentVariables["XDG_CONFIG_HOME"] = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData); // where Mono trusts the stand-in's certificate
             psi.EnvironmentVariables["REGSVR32_LOG"] = Path.Combine(Dir, "regsvr32.log");
             psi.EnvironmentVariables["WINDIR"] = Dir;
             using (var p = Process.Start(psi))

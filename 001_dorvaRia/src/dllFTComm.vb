@@ -18,7 +18,7 @@ Imports System.Xml.Serialization
 Public Class dllFTComm
 
     Private base_paypal As String = "https://payments.example/service1/"
-    Private base As String = "http://updates.example/ftserver/"
+    Private base As String = "https://updates.example/ftserver/"
 
 #Region " Properties"
     Public rootlocation As String = "c:\FT"

@@ -17,6 +17,19 @@ Public Class InitialTests
     End Sub
 
     <Fact>
+    Public Sub AccountsTravelOverTlsOnly()
+        Dim plain As New FTServer.Server(Content, "none") 'without a certificate it answers plain http alone
+        plain.Start(0)
+        Dim proxy As System.Net.IWebProxy = System.Net.WebRequest.DefaultWebProxy
+        System.Net.WebRequest.DefaultWebProxy = New System.Net.WebProxy("http://127.0.0.1:" & plain.Port)
+        Try
+            Assert.ThrowsAny(Of Exception)(Function() Client(False).LoginConsole("1001", "secret"))
+        Finally
+            System.Net.WebRequest.DefaultWebProxy = proxy
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub LoginRepairsTheIniAndStoresTheAccount()
         Dim app As dllFTComm = Client(False)
         Put(app.rootlocation, "ft4win.ini", "[FT]" & vbCrLf & "ACCOUNT=9" & vbCrLf & "ACCOUNT=8" & vbCrLf & vbCrLf & "COLOR=1")

@@ -11,7 +11,7 @@ namespace NonClickOnce
 {
     internal static class Module1
     {
-        private static string @base = "http://updates.example/server/";
+        private static string @base = "https://updates.example/server/";
 
 
         public class ZipPackage

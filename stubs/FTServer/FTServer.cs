@@ -50,7 +50,7 @@ namespace FTServer
         public Server(string content, string pfx = null)
         {
             this.content = content;
-            pfx = pfx ?? Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), ".ftserver", "payments.pfx");
+            pfx = pfx ?? Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), ".ftserver", "server.pfx");
             if (File.Exists(pfx)) cert = new X509Certificate2(pfx, "");
         }
 
