@@ -45,7 +45,7 @@ Public Class dllFTComm
 
         If header IsNot Nothing Then
             For i As Integer = 0 To header.Count - 1
-                Dim sp As String() = header(i).Split("=")
+                Dim sp As String() = header(i).Split({"="c}, 2)
                 ws.Headers.Add(sp(0), sp(1))
             Next
         End If
@@ -71,7 +71,7 @@ Public Class dllFTComm
     Private Function makejsonget(ByVal base As String, ByVal header As List(Of String), ByVal obj As Object) As Object
         Dim ws As HttpWebRequest = System.Net.WebRequest.Create(base)
         For i As Integer = 0 To header.Count - 1
-            Dim sp As String() = header(i).Split("=")
+            Dim sp As String() = header(i).Split({"="c}, 2)
             ws.Headers.Add(sp(0), sp(1))
         Next
         Using response As System.IO.Stream = CType(ws.GetResponse(), System.Net.HttpWebResponse).GetResponseStream
@@ -90,7 +90,7 @@ Public Class dllFTComm
 
             Dim ws As HttpWebRequest = System.Net.WebRequest.Create(wbaddress)
             For i As Integer = 0 To header.Count - 1
-                Dim sp As String() = header(i).Split("=")
+                Dim sp As String() = header(i).Split({"="c}, 2)
                 ws.Headers.Add(sp(0), sp(1))
             Next
             ws.Method = "POST"

@@ -54,6 +54,7 @@ Public Class InitialTests
         Assert.Equal(36, app.LoginConsole("1002", "pw").Length)
         Assert.Equal("[FT]" & vbCrLf & "[ACCOUNTINFO]" & vbCrLf & "ACCOUNT=1002" & vbCrLf & "PASSWORD=pw", File.ReadAllText(Path.Combine(app.rootlocation, "ft4win.ini")))
         Assert.Equal(36, app.altdate("1002", "pw").Length)
+        Assert.Equal(36, app.LoginConsole("1003", "a=b=").Length)
         Assert.StartsWith("Login failed", Assert.ThrowsAny(Of Exception)(Function() app.LoginConsole("1002", "wrong")).Message)
         Assert.StartsWith("Login failed", Assert.ThrowsAny(Of Exception)(Function() app.Login("1001", "wrong")).Message)
     End Sub

@@ -20,7 +20,7 @@ Public Module Stand
     End Sub
 
     Private Function StartServer() As FTServer.Server
-        Put(Content, "accounts.txt", "1001 secret 1 FUT.DAT BIG.DAT" & vbLf & "1002 pw 0 FUT.DAT")
+        Put(Content, "accounts.txt", "1001 secret 1 FUT.DAT BIG.DAT" & vbLf & "1002 pw 0 FUT.DAT" & vbLf & "1003 a=b= 0")
         Put(Content, "db/FUT.DAT", "FTDAT01 AB futures")
         Put(Content, "db/BIG.DAT", New String("x"c, 5000))
         Put(Content, "db/HIST.DAT", "FTDAT01 CD history")
