@@ -1223,7 +1223,7 @@ Public Class dllFTComm
 
                 postnewbackuprecord(lstbackupfilezip)
 
-            Else
+            ElseIf rtnerrors.Count = 0 Then
                 Throw New Exception("No Backup Necessary. Files match TorsaRia servers.")
             End If
 
@@ -1248,7 +1248,8 @@ Public Class dllFTComm
 
             Dim temppath As String = rootlocation
             Dim tempzippath As String = Path.Combine(temppath, "temp")
-            backupexisting(True, tempzippath)
+            Dim safety As backupreturn = backupexisting(True, tempzippath)
+            If safety.last_error IsNot Nothing AndAlso safety.last_error.Trim <> "" Then Throw New Exception(safety.last_error)
             RaiseEvent evt_restorestatus("Cleaning", "Cleaning folders")
 
             deleteoldfiles()
@@ -1332,10 +1333,11 @@ Public Class dllFTComm
 
             Dim temppath As String = rootlocation
             Dim tempzippath As String = Path.Combine(temppath, "temp")
-            backupexisting(True, tempzippath)
+            Dim safety As backupreturn = backupexisting(True, tempzippath)
             RaiseEvent evt_restorestatus("Clean", "Cleaning folders")
 
             If _option = "F" Then
+                If safety.last_error IsNot Nothing AndAlso safety.last_error.Trim <> "" Then Throw New Exception(safety.last_error)
                 deleteoldfiles()
             End If
 

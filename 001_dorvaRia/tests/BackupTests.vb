@@ -29,6 +29,9 @@ Public Class BackupTests
         Assert.NotNull(app.getbackuprecordlist())
         Assert.NotNull(app.getbackupbyid())
         Assert.NotNull(app.cleanuplocations())
+        Put(app.rootlocation, "SIG/s.SIG", "changed")
+        AddHandler app.evt_backupstatus, Sub(m) If m = "Sending to cloud" Then app.token = "" 'the session ends before the upload
+        Assert.Equal({"Error posting back up file 2"}, app.backupfamily())
     End Sub
 
     <Fact>
@@ -39,6 +42,11 @@ Public Class BackupTests
         File.Delete(Path.Combine(app.rootlocation, "USERDEF/A.FAM"))
         Put(app.rootlocation, "SIG/s.SIG", "changed")
         Put(app.rootlocation, "SIG/new.SIG", "extra")
+        Directory.Delete(Path.Combine(app.rootlocation, "backups"))
+        Put(app.rootlocation, "backups", "a file where the safety backups go")
+        Assert.Equal(0, app.getbackupfamilies())
+        Assert.Equal("changed", Read(app, "SIG/s.SIG"))
+        File.Delete(Path.Combine(app.rootlocation, "backups"))
         Assert.Equal(1, app.getbackupfamilies())
         Assert.Equal({"family a", "signal", Nothing, Nothing}, {"USERDEF/A.FAM", "SIG/s.SIG", "SIG/new.SIG", "USERDEF/TEMP.FAM"}.Select(Function(f) Read(app, f)))
         Assert.Single(Directory.GetFiles(Path.Combine(app.rootlocation, "backups")))
@@ -64,12 +72,18 @@ Public Class BackupTests
         Assert.Equal({"mine", "signal"}, {Read(app, "USERDEF/A.FAM"), Read(app, "SIG/s.SIG")})
 
         Put(app.rootlocation, "SIG/new.SIG", "extra")
+        Directory.Move(Path.Combine(app.rootlocation, "backups"), Path.Combine(app.rootlocation, "kept"))
+        Put(app.rootlocation, "backups", "a file where the safety backups go")
+        Assert.Equal(0, app.getbackupfamiliesbyid(id, "F"))
+        Assert.Equal("extra", Read(app, "SIG/new.SIG"))
+        File.Delete(Path.Combine(app.rootlocation, "backups"))
+        Directory.Move(Path.Combine(app.rootlocation, "kept"), Path.Combine(app.rootlocation, "backups"))
         Assert.Equal(1, app.getbackupfamiliesbyid(id, "F"))
         Assert.Equal({"family a", Nothing}, {Read(app, "USERDEF/A.FAM"), Read(app, "SIG/new.SIG")})
         Assert.Equal(3, Directory.GetFiles(Path.Combine(app.rootlocation, "backups")).Count)
 
         Assert.Equal(0, app.getbackupfamiliesbyid("99", "F"))
-        Assert.Equal({"No backup 99"}, errors)
+        Assert.Equal({"No backup 99"}, errors.Skip(1)) 'the first is the safety backup's
     End Sub
 
     <Fact>
