@@ -118,12 +118,12 @@ public class ProgramTests
         Put(run.Location, "FUT.DAT", "FTDAT01 AB futures");
         Put(run.Location, "A.FNU", "");
         Put(run.Location, "ft4win.ini", "[FT]\r\nDBASE=C:\\FT\r\n\r\nCOLOR=1");
-        Put(run.Dir, "win.ini", "[fonts]\r\nx=1\r\n[FT4WIN]\r\nPATH=c:\\old\r\n");
+        Put(run.Dir, "win.ini", "[fonts]\r\nx=1\r\n[Office]\r\nPATH=c:\\office\r\nSOFTWARE=1\r\n[FT4WIN]\r\nPATH=" + run.Location + "\r\n");
         run.Comm("1002", "pw", "-R");
         Assert.Equal(new[] { "A.FNUx" }, Directory.GetFiles(run.Location, "*.FNU*").Select(Path.GetFileName));
         Assert.Null(run.Registry("FNUs"));
         Assert.Equal("[FT]\r\nCOLOR=1", Read(run.Location, "ft4win.ini"));
-        Assert.Equal("[fonts]\r\nx=1\r\n\n[FT4WIN]\nPATH=" + run.Location + "\n", Read(run.Dir, "win.ini"));
+        Assert.Equal("[fonts]\r\nx=1\r\n[Office]\r\nPATH=c:\\office\r\nSOFTWARE=1\r\n\n[FT4WIN]\nPATH=" + run.Location + "\n", Read(run.Dir, "win.ini"));
         run.Comm("1001", "secret", "-R");
         Assert.Equal(new[] { "A.FNU" }, Directory.GetFiles(run.Location, "*.FNU*").Select(Path.GetFileName));
         Assert.Equal("-999", run.Registry("FNUs"));

@@ -1012,7 +1012,7 @@ Public Class dllFTComm
                         existft4winini = tr.ReadToEnd.Split(vbCrLf)
 
                         existft4winini = (From x In existft4winini Where Not x.ToUpper.Contains("FT4WIN") Select x.Trim).ToArray
-                        existft4winini = (From x In existft4winini Where Not x.ToUpper.Contains("PATH=") AndAlso Not x.ToUpper.Contains("FT") Select x.Trim).ToArray
+                        existft4winini = (From x In existft4winini Where x <> "PATH=" & rootlocation Select x.Trim).ToArray
                     End Using
                     Using tw As New StreamWriter(winini)
                         tw.WriteLine(String.Join(vbCrLf, existft4winini))
