@@ -101,7 +101,9 @@ Public Class dllFTComm
                 xmlSerializer.Serialize(writer, body)
                 Dim formContent As Byte() = System.Text.Encoding.UTF8.GetBytes(writer.ToString())
                 ws.ContentLength = formContent.Length
-                ws.GetRequestStream().Write(formContent, 0, formContent.Length)
+                Using rs As Stream = ws.GetRequestStream()
+                    rs.Write(formContent, 0, formContent.Length)
+                End Using
             End Using
             Using httpResponseStream As IO.Stream = CType(ws.GetResponse(), HttpWebResponse).GetResponseStream()
                 Dim dcs As New System.Runtime.Serialization.DataContractSerializer(expectedType.GetType)
@@ -203,6 +205,7 @@ Public Class dllFTComm
         rgKey = Registry.CurrentUser.CreateSubKey("Software\VB and VBA Program Settings\FT4WIN\ACCOUNTINFO")
         rgKey.SetValue("ACCOUNT", account, RegistryValueKind.String)
         rgKey.SetValue("PASSWORD", password, RegistryValueKind.String)
+        rgKey.Close()
 
         Dim tmpt As String = "".PadLeft(39) & account.ToUpper.Trim & "".PadLeft(17) & account.ToUpper.Trim & "".PadLeft(4) & password.ToUpper.Trim
         Using wr As New StreamWriter(rootlocation & "/STATUS.DAT", False)
@@ -260,6 +263,7 @@ Public Class dllFTComm
         rgKey = Registry.CurrentUser.CreateSubKey("Software\VB and VBA Program Settings\FT4WIN\ACCOUNTINFO")
         rgKey.SetValue("ACCOUNT", account, RegistryValueKind.String)
         rgKey.SetValue("PASSWORD", password, RegistryValueKind.String)
+        rgKey.Close()
 
         Dim tmpt As String = "".PadLeft(39) & account.ToUpper.Trim & "".PadLeft(17) & account.ToUpper.Trim & "".PadLeft(4) & password.ToUpper.Trim
         Using wr As New StreamWriter(rootlocation & "/STATUS.DAT", False)
@@ -778,7 +782,7 @@ Public Class dllFTComm
 
             Next
         Else
-            Throw New Exception(lststruct(0))
+            Throw New Exception("The server returned no folder structure")
         End If
 
 
@@ -897,7 +901,7 @@ Public Class dllFTComm
         lst = (From x As String In lst Where x.ToUpper.Contains(".DLL") Or x.ToUpper.Contains(".OCX") Select x.ToUpper).ToList
 
         For i As Integer = 0 To lst.Count - 1
-            Shell("RegSvr32 /s " & lst(i), AppWinStyle.Hide, True, 500)
+            Shell("RegSvr32 /s """ & lst(i) & """", AppWinStyle.Hide, True, 500)
             RaiseEvent prgrss("Install", "Register " & Path.GetFileName(lst(i)))
         Next
 
