@@ -45,7 +45,7 @@ namespace ConsoleFTComm
 
                 try
                 {
-                    logfile = System.IO.Path.Combine(app.rootlocation, "consoleupdate-" + Strings.Format(DateTime.Now, "yyyy-dd-MM") + "-" + DateTime.Now.Hour + "-" + DateTime.Now.Minute + ".log");
+                    logfile = System.IO.Path.Combine(app.rootlocation, "consoleupdate-" + Strings.Format(DateTime.Now, "yyyy-MM-dd") + "-" + DateTime.Now.Hour + "-" + DateTime.Now.Minute + ".log");
                     app.loglocation = logfile;
                     //vars
                     var acct = strargs[1];
@@ -109,6 +109,10 @@ namespace ConsoleFTComm
                             throw new Exception("Please format arguments [account number] [password] [install location] [-U|-O] [optional-http timout in millisecond]");
                         }
                     }
+                    else
+                    {
+                        throw new Exception("Login failed");
+                    }
 
 
                     updatemessage("Finished");
@@ -116,6 +120,7 @@ namespace ConsoleFTComm
                 }
                 catch (Exception ex)
                 {
+                    Environment.ExitCode = 1;
                     handleerror(ex.Message);
                 }
             }
