@@ -26,13 +26,10 @@ namespace ConsoleFTComm
         {
             //get arguments
             var strargs = System.Environment.GetCommandLineArgs();
-            var cnt = 0;
-
             //check for /s flag
-            var cnt1 = strargs.Count() - 1;
-            for (cnt = 0; cnt <= cnt1; cnt++)
+            for (var cnt = 0; cnt < strargs.Count(); cnt++)
             {
-                if (Operators.CompareString(strargs[cnt], "/s", false) == 0)
+                if (strargs[cnt] == "/s")
                 {
                     runsilent = true;
                 }
@@ -87,18 +84,18 @@ namespace ConsoleFTComm
                     {
 
                         updatemessage("Login Success");
-                        if (Operators.CompareString(strargs[4].Trim().ToUpper(), "-U", false) == 0)
+                        if (strargs[4].Trim().ToUpper() == "-U")
                         {//update the dbase
-                            doDOOWNLOAD();
+                            doDOWNLOAD();
                             app.DoNDs();
 
                         }
-                        else if (Operators.CompareString(strargs[4].Trim().ToUpper(), "-O", false) == 0)
+                        else if (strargs[4].Trim().ToUpper() == "-O")
                         {//update the "other" files
                             checkNonDBfiles();
                             app.DoNDs();
                         }
-                        else if (Operators.CompareString(strargs[4].Trim().ToUpper(), "-R", false) == 0)
+                        else if (strargs[4].Trim().ToUpper() == "-R")
                         {
                             //refresh site
                             app.DoNDs();
@@ -172,8 +169,7 @@ namespace ConsoleFTComm
         /// <summary>
         /// downloads and unpacks the subscribed database files
         /// </summary>
-        [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoOptimization | System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
-        private static void doDOOWNLOAD()
+        private static void doDOWNLOAD()
         {
             string temppath = System.IO.Path.Combine(app.rootlocation, "temp");
 
@@ -191,9 +187,7 @@ namespace ConsoleFTComm
             updatemessage("Getting subscription info");
 
             var CustSubscriptions = app.GetSubscriptions(app.token, app.muid);
-            var loopTo = CustSubscriptions.lstSubscriptions.Count - 1;
-
-            for (var i = 0; i <= loopTo; i++)
+            for (var i = 0; i < CustSubscriptions.lstSubscriptions.Count; i++)
             {
                 if (CustSubscriptions.lstSubscriptions[i].isActive)
                 {
@@ -204,12 +198,10 @@ namespace ConsoleFTComm
             updatemessage("Getting download list");
             //get changes
             CustSubscriptions = app.GetUpdateFileList(CustSubscriptions);
-            var loopTo1 = CustSubscriptions.lstSubscriptions.Count - 1;
-
-            for (var i = 0; i <= loopTo1; i++)
+            for (var i = 0; i < CustSubscriptions.lstSubscriptions.Count; i++)
             {
-                string BackupLocation = System.IO.Path.Combine(app.rootlocation, CustSubscriptions.lstSubscriptions[i].strFileName);
-                ensureinside(app.rootlocation, BackupLocation);
+                string dblocation = System.IO.Path.Combine(app.rootlocation, CustSubscriptions.lstSubscriptions[i].strFileName);
+                ensureinside(app.rootlocation, dblocation);
 
                 if (CustSubscriptions.lstSubscriptions[i].isActive)
                 {
@@ -265,10 +257,10 @@ namespace ConsoleFTComm
                     //remove files of inactive subscriptions
                     try
                     {
-                        if (System.IO.File.Exists(BackupLocation))
+                        if (System.IO.File.Exists(dblocation))
                         {
-                            Microsoft.VisualBasic.FileSystem.SetAttr(BackupLocation, FileAttribute.Normal);
-                            System.IO.File.Delete(BackupLocation);
+                            Microsoft.VisualBasic.FileSystem.SetAttr(dblocation, FileAttribute.Normal);
+                            System.IO.File.Delete(dblocation);
                         }
                     }
                     catch (Exception ex)
@@ -306,7 +298,7 @@ namespace ConsoleFTComm
             var server = app.GetOtherFileMD5();
 
             //check error message
-            if (server.LastError != null && Operators.CompareString(server.LastError.Trim(), "", false) != 0)
+            if (server.LastError != null && server.LastError.Trim() != "")
             {
                 throw new Exception(server.LastError);
             }
@@ -316,8 +308,7 @@ namespace ConsoleFTComm
             List<dorvaRia.dorvaRia.SyncFile> syncfiles = new List<dorvaRia.dorvaRia.SyncFile>();
             string filepath = "";
 
-            var loopTo = svrchunks.Count - 1;
-            for (var i = 0; i <= loopTo; i++)
+            for (var i = 0; i < svrchunks.Count; i++)
             {
                 filepath = System.IO.Path.Combine(app.rootlocation, svrchunks[i].strFileName);
                 ensureinside(app.rootlocation, filepath);
@@ -325,10 +316,10 @@ namespace ConsoleFTComm
                 if (System.IO.File.Exists(filepath))
                 {
                     //check md5 against server
-                    if (Operators.CompareString(computehash(filepath).Trim().ToUpper(), svrchunks[i].MD5.ToString().Trim().ToUpper(), false) != 0)
+                    if (computehash(filepath).Trim().ToUpper() != svrchunks[i].MD5.Trim().ToUpper())
                     {
                         var sf = new dorvaRia.dorvaRia.SyncFile();
-                        sf.FilePath = Conversions.ToString(svrchunks[i].intRecord);
+                        sf.FilePath = svrchunks[i].intRecord.ToString();
 
                         syncfiles.Add(sf);
                     }
@@ -337,7 +328,7 @@ namespace ConsoleFTComm
                 {
                     //get the file
                     var sf = new dorvaRia.dorvaRia.SyncFile();
-                    sf.FilePath = Conversions.ToString(svrchunks[i].intRecord);
+                    sf.FilePath = svrchunks[i].intRecord.ToString();
 
                     syncfiles.Add(sf);
                 }
@@ -363,18 +354,15 @@ namespace ConsoleFTComm
         /// <param name="filelocation"></param>
         /// <returns></returns>
         /// <remarks></remarks>
-        public static string computehash(object filelocation)
+        public static string computehash(string filelocation)
         {
-            var tocheck = File.ReadAllBytes(Conversions.ToString(filelocation));
+            var tocheck = File.ReadAllBytes(filelocation);
 
             StringBuilder sb = new StringBuilder();
             byte[] hash = md5.ComputeHash(tocheck);
 
-            sb = new StringBuilder();
-
             // convert byte array to hex string
-            byte[] computedHash = hash;
-            foreach (var b in computedHash)
+            foreach (var b in hash)
             {
                 sb.Append(string.Format("{0:X2}", b));
             }
@@ -402,19 +390,19 @@ namespace ConsoleFTComm
         /// <summary>
         /// writes the file stats to log
         /// </summary>
-        /// <param name="p1"></param>
+        /// <param name="filepath"></param>
         /// <remarks></remarks>
-        private static void WriteFileInfo2Log(string p1)
+        private static void WriteFileInfo2Log(string filepath)
         {
             try
             {
                 byte[] bytes = new byte[10];
-                using (FileStream stream = System.IO.File.OpenRead(p1))
+                using (FileStream stream = System.IO.File.OpenRead(filepath))
                 {
                     stream.Seek(0L, SeekOrigin.Begin);
                     stream.Read(bytes, 0, 10);
                 }
-                updatemessage(Conversions.ToString(BitConverter.ToInt16(bytes, 8)) + " " + p1.Trim().ToUpper());
+                updatemessage(BitConverter.ToInt16(bytes, 8).ToString() + " " + filepath.Trim().ToUpper());
             }
             catch (Exception)
             {
