@@ -32,15 +32,15 @@ namespace NonClickOnce
                 try
                 {
                     Console.WriteLine("Downloading new files");
-                    var permissionsHash = listArgs[2];
+                    var token = listArgs[2];
                     var appPath = listArgs[1];
                     List<string> header = new List<string>();
 
-                    header.Add("token=" + permissionsHash);
+                    header.Add("token=" + token);
                     header.Add("muid=");
 
-                    byte[] blah = new byte[0];
-                    blah = (byte[])makeget(@base + "nonclickonce", header, blah);
+                    byte[] package = new byte[0];
+                    package = (byte[])makeget(@base + "nonclickonce", header, package);
                     Console.WriteLine("Download complete");
 
 
@@ -53,7 +53,7 @@ namespace NonClickOnce
                     string guid = System.Guid.NewGuid().ToString();
                     string outputPath = Path.Combine(tempPath, guid + ".zip");
 
-                    File.WriteAllBytes(outputPath, blah);
+                    File.WriteAllBytes(outputPath, package);
 
                     Console.WriteLine("Sleep 5 seconds");
                     System.Threading.Thread.Sleep(5000);
@@ -119,14 +119,13 @@ namespace NonClickOnce
                 DataContractSerializer ser = new DataContractSerializer(obj.GetType());
 
                 XmlDictionaryReaderQuotas reader_quotas = new XmlDictionaryReaderQuotas();
-                reader_quotas.MaxStringContentLength = 2147483647;
-                reader_quotas.MaxArrayLength = 2147483647;
+                reader_quotas.MaxStringContentLength = int.MaxValue;
+                reader_quotas.MaxArrayLength = int.MaxValue;
 
-                XmlDictionaryReader Reader;
-                Reader = XmlDictionaryReader.CreateTextReader(s, reader_quotas);
+                XmlDictionaryReader reader = XmlDictionaryReader.CreateTextReader(s, reader_quotas);
 
 
-                obj = ser.ReadObject(Reader);
+                obj = ser.ReadObject(reader);
                 s.Close();
 
 
