@@ -309,7 +309,6 @@ Public Class dllFTComm
         headers.Add("token=" & token)
         headers.Add("muid=" & muid)
         headers.Add("version=" & version)
-        Dim args() As String = {}
         Return MakePOST("GetUpdateFileList", custsub, headers, custsub, 240000)
 
     End Function
@@ -321,7 +320,6 @@ Public Class dllFTComm
         headers.Add("token=" & token)
         headers.Add("muid=" & muid)
         headers.Add("version=" & version)
-        Dim args() As String = {}
         If req.strFileName.ToUpper.Contains(".ZAT") Then
             Return MakePOST("GetUpdatePackage", req, headers, New UpdatePackage, 600000)
         Else
@@ -932,8 +930,7 @@ Public Class dllFTComm
 
                         cs.lstSubscriptions = (From x As DataBase In cs.lstSubscriptions Select x Order By x.intDB).ToList
                         Dim files() As String = {"nd2", "nd3", "nd4", "nd5", "nd6", "nd1"}
-                        Dim i As Integer = 5
-                        For i = 0 To cs.lstSubscriptions.Count - 1
+                        For i As Integer = 0 To cs.lstSubscriptions.Count - 1
                             Dim fileloc As String = Path.Combine(rootlocation, cs.lstSubscriptions(i).strFileName)
                             If cs.lstSubscriptions(i).isActive AndAlso File.Exists(fileloc) Then
                                 'open up a file and read the first 10 bytes to get the md5 key (this is the new historical gateway 2007 version)
@@ -944,7 +941,6 @@ Public Class dllFTComm
                                     fs.Read(bt, 0, 10)
                                 End Using
                                 Dim offset As Integer = BitConverter.ToInt16(bt, 8)
-                                Dim st As String = Oct(offset).ToString
 
                                 'registry
                                 ft.DeleteValue(files(i), False)
